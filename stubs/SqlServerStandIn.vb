@@ -14,7 +14,6 @@ Public Module SqlServerStandIn
 
     Sub Main()
         Start()
-        Console.WriteLine("SQL Server stand-in listening on 127.0.0.1:1433")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
 

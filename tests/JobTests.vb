@@ -29,6 +29,16 @@ Public Class JobTests
         RunJob2()
     End Sub
 
+    <Fact>
+    Sub Job2DropsTheProcedureWhenReadingFails()
+        Execute("CREATE PROCEDURE OutputTitleInfoByTID AS SELECT 1 SELECT * FROM missing")
+        Dim t As New Timer With {.Enabled = True}
+        AddHandler t.Tick, Sub() Application.OpenForms(1).Close() ' the MsgBox
+        Call New DataReader_to_Fetch_OUTPUT_Parms.Form1().Show()
+        t.Dispose()
+        Assert.Throws(Of SqlClient.SqlException)(Sub() Execute("Drop Procedure OutputTitleInfoByTID"))
+    End Sub
+
     ' Job 2 prints its lines and leaves no procedure behind.
     Sub RunJob2()
         Dim output As New IO.StringWriter, listener As New TextWriterTraceListener(output)

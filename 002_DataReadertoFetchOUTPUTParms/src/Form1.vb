@@ -33,8 +33,7 @@ Public Class Form1
                 .Add("@Advance", SqlDbType.Money).Direction = ParameterDirection.Output
                 .Add("@ReturnValue", SqlDbType.Int).Direction = ParameterDirection.ReturnValue
                 cn.Open()
-                ' CloseConnection closes cn when dr is closed, which is why the Finally block can
-                ' open it again to drop the procedure.
+                ' CloseConnection closes cn when dr is closed.
                 dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
                 ' Output and return values are filled only after every result set is read and the
                 ' reader is closed, so all sets are drained first.
@@ -57,6 +56,7 @@ Public Class Form1
         Catch Exp As Exception
             MsgBox(Exp.ToString)
         Finally
+            cn.Close()
             cn.Open()
             cmd = New SqlClient.SqlCommand("Drop Procedure OutputTitleInfoByTID", cn)
             cmd.ExecuteNonQuery()
