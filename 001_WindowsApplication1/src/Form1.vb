@@ -67,6 +67,8 @@ Public Class Form1
             Loop Until Not bolMoreResults
         Catch ex As Exception
             MsgBox(ex.ToString)
+        Finally
+            cn.Close()
         End Try
     End Sub
 
